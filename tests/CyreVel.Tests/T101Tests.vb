@@ -1,4 +1,5 @@
 ' Each test runs T101_dll on one end of a socat pseudo-terminal pair and plays the board on the other.
+' The tests of one class run one after another, so the capture of standard error does not race.
 Public Class T101Tests
     Implements IDisposable
 
@@ -158,6 +159,25 @@ Public Class T101Tests
         Dim stty = Process.Start(New ProcessStartInfo("stty", $"-F {Folder}/lib speed") With {.RedirectStandardOutput = True})
         Assert.Equal("9600", stty.StandardOutput.ReadToEnd().Trim())
         Assert.Throws(Of InvalidCastException)(Sub() Relay.BaudRate = "fast")
+    End Sub
+
+    <Fact>
+    Public Sub OtherModelIsReportedAndInputsStayOff()
+        Dim errors As New StringWriter
+        Dim standardError = Console.Error
+        Console.SetError(errors)
+        Try
+            Assert.True(Relay.Connect())
+            NextFrame()
+            Send("16 00 08 00 06 12 00 36")
+            Assert.Equal(InputRequest, NextFrame())
+            Send("16 00 0F 00 04 01 00 00 00 00 00 00 00 00 2A")
+            Assert.Equal(AllOff, NextFrame())
+            Assert.False(Relay.ReadInput_1())
+        Finally
+            Console.SetError(standardError)
+        End Try
+        Assert.Contains("Model error!!!", errors.ToString())
     End Sub
 
 End Class
