@@ -16,10 +16,7 @@ Public Class T101Tests
 
     Public Sub New()
         Socat = Process.Start("socat", $"pty,raw,echo=0,link={Folder}/lib pty,raw,echo=0,link={Folder}/board")
-        Dim deadline = Date.Now.AddSeconds(5)
-        While Not (File.Exists(Folder & "/lib") AndAlso File.Exists(Folder & "/board")) AndAlso Date.Now < deadline
-            Threading.Thread.Sleep(20)
-        End While
+        WaitUntil(Function() File.Exists(Folder & "/lib") AndAlso File.Exists(Folder & "/board"))
         Board = New SerialPort(Folder & "/board", 115200) With {.ReadTimeout = 5000}
         Board.Open()
         Relay.PortName = Folder & "/lib"
@@ -31,6 +28,14 @@ Public Class T101Tests
         Socat.Kill()
         Socat.WaitForExit()
         Directory.Delete(Folder, True)
+    End Sub
+
+    ' Waits at most five seconds for the condition.
+    Private Shared Sub WaitUntil(condition As Func(Of Boolean))
+        Dim deadline = Date.Now.AddSeconds(5)
+        While Not condition() AndAlso Date.Now < deadline
+            Threading.Thread.Sleep(20)
+        End While
     End Sub
 
     Private Sub Send(frame As String)
@@ -141,10 +146,7 @@ Public Class T101Tests
         Assert.False(Relay.Activity)
         Send(InputsOn1_3_4)
         NextFrame()
-        Dim deadline = Date.Now.AddSeconds(5)
-        While Not Relay.Activity AndAlso Date.Now < deadline
-            Threading.Thread.Sleep(20)
-        End While
+        WaitUntil(Function() Relay.Activity)
         Assert.True(Relay.Activity)
     End Sub
 
