@@ -130,13 +130,13 @@ Public Class T101_dll
                 'Función de recepción de datos por puerto serie
                 RemoveHandler Me.COMM.DataReceived, AddressOf DataReceivedHandler
                 AddHandler Me.COMM.DataReceived, New SerialDataReceivedEventHandler(AddressOf DataReceivedHandler)
-                ' Conectado is set only after Open, so an open failure leaves the board reported
-                ' as disconnected.
+                ' Conectado is set only after Open and the model request, so an open or send
+                ' failure leaves the board reported as disconnected.
                 COMM.Open()
                 'Se establece conexión
                 'Solicita Modelo al Rele
                 DataSend("160007FF050121")
-                Conectado = True
+                Conectado = COMM.IsOpen
             Catch ex As Exception
                 Conectado = False
             End Try
@@ -167,7 +167,7 @@ Public Class T101_dll
             Out7 = "00"
             Out8 = "00"
             DataSend("160007FF01011D") 'Apagamos todas las salidas
-            Return True
+            Return Conectado
         Else
             Return False
         End If
@@ -320,7 +320,9 @@ Public Class T101_dll
             Dim comBuffer() As Byte = HexToByte(Data)
             COMM.Write(comBuffer, 0, comBuffer.Length)
         Catch ex As Exception
-
+            ' A frame that cannot be sent gets no reply, so the poll would stop: disconnect, and
+            ' the caller sees it and can connect again.
+            Disconnect()
         End Try
 
     End Sub

@@ -182,4 +182,26 @@ Public Class T101Tests
         Assert.Contains("Model error!!!", errors.ToString())
     End Sub
 
+    <Fact>
+    Public Sub FrameThatCannotBeSentEndsTheConnection()
+        Start()
+        Send(InputsOn1_3_4)
+        NextFrame()
+        Relay.Disconnect()
+        ' With XOnXOff the board's XOFF (13) stops the library's output: the poll's next frame times out.
+        Relay.Handshake = Handshake.XOnXOff
+        Assert.True(Relay.Connect())
+        NextFrame()
+        Send(InputsOn1_3_4 & " 13")
+        WaitUntil(Function() Not Relay.ReadInput_1())
+        Assert.False(Relay.ReadInput_1())
+        Assert.False(Relay.Connect())
+        Send("11")
+        Assert.True(Relay.Connect())
+        Assert.Equal(ModelRequest, NextFrame())
+        Socat.Kill()
+        Socat.WaitForExit()
+        Assert.False(Relay.Reset())
+    End Sub
+
 End Class
