@@ -329,9 +329,16 @@ Public Class T101_dll
 
     'Recepción de datos por Puerto USB 
     Private Sub DataReceivedHandler(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs)
-        Dim count As Integer = COMM.BytesToRead 'Longitud de la trama 
-        ReDim comBuffer(count - 1)
-        COMM.Read(comBuffer, 0, count)  'Leer Buffer de Entrada
+        Try
+            Dim count As Integer = COMM.BytesToRead 'Longitud de la trama 
+            ReDim comBuffer(count - 1)
+            COMM.Read(comBuffer, 0, count)  'Leer Buffer de Entrada
+        Catch ex As Exception
+            ' The port failed or closed under the handler (the cable was pulled): disconnect
+            ' instead of ending the program.
+            Disconnect()
+            Return
+        End Try
         ' Each event treats whatever bytes are waiting as one frame; a reply split across two
         ' events is checked as two separate chunks, and anything under 7 bytes is ignored.
         If comBuffer.Length >= 7 Then
