@@ -320,9 +320,10 @@ Public Class T101_dll
             Dim comBuffer() As Byte = HexToByte(Data)
             COMM.Write(comBuffer, 0, comBuffer.Length)
         Catch ex As Exception
-            ' A frame that cannot be sent gets no reply, so the poll would stop: disconnect, and
-            ' the caller sees it and can connect again.
-            Disconnect()
+            ' A frame that cannot be sent gets no reply, so the poll would stop: close the port,
+            ' then report disconnected, so the caller sees it and Connect can open it again.
+            COMM.Close()
+            Conectado = False
         End Try
 
     End Sub
@@ -334,9 +335,10 @@ Public Class T101_dll
             ReDim comBuffer(count - 1)
             COMM.Read(comBuffer, 0, count)  'Leer Buffer de Entrada
         Catch ex As Exception
-            ' The port failed or closed under the handler (the cable was pulled): disconnect
-            ' instead of ending the program.
-            Disconnect()
+            ' The port failed or closed under the handler (the cable was pulled): close it and
+            ' report disconnected instead of ending the program.
+            COMM.Close()
+            Conectado = False
             Return
         End Try
         ' Each event treats whatever bytes are waiting as one frame; a reply split across two
