@@ -196,9 +196,10 @@ Public Class T101Tests
         WaitUntil(Function() Not Relay.ReadInput_1())
         Assert.False(Relay.ReadInput_1())
         Assert.False(Relay.Connect())
-        Send("11")
+        Send("11") ' XON
         Assert.True(Relay.Connect())
         Assert.Equal(ModelRequest, NextFrame())
+        ' A cut cable fails Reset's own write.
         Socat.Kill()
         Socat.WaitForExit()
         Assert.False(Relay.Reset())
