@@ -129,7 +129,7 @@ Public Class T101_dll
                 COMM.WriteTimeout = 500
                 'Función de recepción de datos por puerto serie
                 RemoveHandler Me.COMM.DataReceived, AddressOf DataReceivedHandler
-                AddHandler Me.COMM.DataReceived, New SerialDataReceivedEventHandler(AddressOf DataReceivedHandler)
+                AddHandler Me.COMM.DataReceived, AddressOf DataReceivedHandler
                 ' Conectado is set only after Open and the model request, so an open or send
                 ' failure leaves the board reported as disconnected.
                 COMM.Open()
@@ -276,7 +276,7 @@ Public Class T101_dll
         Dim comBuffer As Byte() = New Byte(_msg.Length / 2 - 1) {}
         'Convertir desde HEX to Byte
         For i As Integer = 0 To _msg.Length - 1 Step 2
-            comBuffer(i / 2) = CByte(Convert.ToByte(_msg.Substring(i, 2), 16))
+            comBuffer(i / 2) = Convert.ToByte(_msg.Substring(i, 2), 16)
         Next i
         'Retornamos el arreglo 
         Return comBuffer
@@ -400,7 +400,7 @@ Public Class T101_dll
         Else
             If ModeloCorrecto = True Then
                 'Condición para determinar entradas
-                Dim Display_entrance As [String] = Hex(comBuffer(4))
+                Dim Display_entrance As String = Hex(comBuffer(4))
                 Select Case Display_entrance
                     Case "4" 'Estado de las entradas
                         ActualizaEstadoEntradas(comBuffer)
