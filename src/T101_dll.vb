@@ -270,7 +270,6 @@ Public Class T101_dll
         End If
 
         'Eliminar espacios en blanco 
-        _msg = msg
         _msg = msg.Replace(" ", "")
         'Crear un Arreglo de Bytes
         Dim comBuffer As Byte() = New Byte(_msg.Length / 2 - 1) {}
