@@ -285,8 +285,8 @@ Public Class T101_dll
     Private Function ByteToHex(comByte As Byte()) As String
         Dim builder As New StringBuilder(comByte.Length * 3)
         For Each data As Byte In comByte
-            ' Each byte becomes two uppercase hex digits plus a space, for example 0x6 gives "06
-            ' ".
+            ' Each byte becomes two uppercase hex digits plus a space, for example 0x6 gives
+            ' "06 ".
             builder.Append(Convert.ToString(data, 16).PadLeft(2, "0"c).PadRight(3, " "c))
         Next data
         Return builder.ToString().ToUpper()
